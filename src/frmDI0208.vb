@@ -270,27 +270,28 @@ Public Class frmDI0208
         gFrmプリント範囲.CntFP.mcntFPintPbar(0) = dtbTable.Rows.Count       ' プログレスバーの表示単位を設定します
         gFrmプリント範囲.CntFP.mcntFPintPbar(1) = 0                         ' プログレスバーの設定位置をクリアします
 
-        ' Every field, including the last, is followed by a comma.
+        ' Every field, including the last, is followed by a comma. The query returns no 区分, 伝票日付,
+        ' 伝票番号, 伝票行番号 or 備考, so those fields stay empty.
         For Each dtrRow In dtbTable.Rows
 
             gFrmプリント範囲.CntFP.mcntFPintPbar(1) += 1                    ' プログレスバーの位置を更新します
             gFrmプリント範囲.CntFP.cntsubFP_Disp(6)                           ' プログレスバーを描き直します
 
             strDat = ""
-            strDat = strDat & dtrRow("KUBN").ToString & ","    '区分ｺｰﾄﾞ
+            strDat = strDat & ","    '区分ｺｰﾄﾞ
             strDat = strDat & dtrRow("TENPO").ToString & ","    '店舗ｺｰﾄﾞ
             strDat = strDat & dtrRow("TENPO_NM").ToString & ","    '店舗名称
             strDat = strDat & dtrRow("SIIRE").ToString & ","    '仕入先ｺｰﾄﾞ
             strDat = strDat & dtrRow("SIIRE_NM").ToString & ","    '仕入先名称
-            strDat = strDat & dtrRow("DDATE").ToString & ","    '伝票日付
-            strDat = strDat & dtrRow("DENP").ToString & ","    '伝票番号
-            strDat = strDat & dtrRow("GYO").ToString & ","    '伝票行番号
+            strDat = strDat & ","    '伝票日付
+            strDat = strDat & ","    '伝票番号
+            strDat = strDat & ","    '伝票行番号
             strDat = strDat & dtrRow("JAN").ToString & ","    '商品ｺｰﾄﾞ
             strDat = strDat & dtrRow("MAKER_NM").ToString & ","    'メーカー名称
             strDat = strDat & dtrRow("JAN_NM").ToString & ","  '商品名
             strDat = strDat & dtrRow("KOSU").ToString & ","    '数量
-            strDat = strDat & dtrRow("UKINN").ToString & ","    '定価
-            strDat = strDat & dtrRow("MEMO").ToString & ","    '備考
+            strDat = strDat & dtrRow("UKINS").ToString & ","    '定価
+            strDat = strDat & ","    '備考
 
             '     csvファイル書込み
 

@@ -1,0 +1,3 @@
+'   帳票プレビュー画面
+Public Class frmView
+End Class
