@@ -56,24 +56,20 @@ Public Class frmTemplate
 
         'システム情報（会社名・住所・TEL・FAX）取得
         Dim strSQL As String = "SELECT NM, ADDR1, ADDR2, TEL, FAX, SYOHN_TENPO_LOCK FROM SYSTM WHERE KAISYA = :p0"
-        Try
-            Dim cmdSQL As New OracleClient.OracleCommand(strSQL, objCommDB.mcnnMate)
-            cmdSQL.Parameters.Add(New OracleClient.OracleParameter("p0", objCommDB.Xml初期設定.Xml会社))
-            Dim drdReader As OracleClient.OracleDataReader = cmdSQL.ExecuteReader
-            If drdReader.Read Then
-                With gudtSystmInfo
-                    .mstrNM = drdReader("NM").ToString
-                    .mstrADDR1 = drdReader("ADDR1").ToString
-                    .mstrADDR2 = drdReader("ADDR2").ToString
-                    .mstrTEL = drdReader("TEL").ToString
-                    .mstrFAX = drdReader("FAX").ToString
-                End With
-                gintSyohnTenpoLock = CInt(Val(drdReader("SYOHN_TENPO_LOCK").ToString))
-            End If
-            drdReader.Close()
-        Catch ex As Exception
-            If objCommDB IsNot Nothing Then objCommDB.psbログ出力ERR(gstrPGMID, strSQL)
-        End Try
+        Dim cmdSQL As New OracleClient.OracleCommand(strSQL, objCommDB.mcnnMate)
+        cmdSQL.Parameters.Add(New OracleClient.OracleParameter("p0", objCommDB.Xml初期設定.Xml会社))
+        Dim drdReader As OracleClient.OracleDataReader = cmdSQL.ExecuteReader
+        If drdReader.Read Then
+            With gudtSystmInfo
+                .mstrNM = drdReader("NM").ToString
+                .mstrADDR1 = drdReader("ADDR1").ToString
+                .mstrADDR2 = drdReader("ADDR2").ToString
+                .mstrTEL = drdReader("TEL").ToString
+                .mstrFAX = drdReader("FAX").ToString
+            End With
+            gintSyohnTenpoLock = CInt(drdReader("SYOHN_TENPO_LOCK"))
+        End If
+        drdReader.Close()
 
         For i As Integer = 1 To 12
             AddHandler CntFP.btnF(i).Click, Sub(sender, e) psbFkey押下(sender.Tag)
