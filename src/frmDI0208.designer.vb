@@ -35,7 +35,7 @@ Partial Class frmDI0208
         Me.ClientSize = New System.Drawing.Size(115, 26)
         Me.ControlBox = False
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.None
-        Me.Name = "frmMT0311"
+        Me.Name = "frmDI0208"
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
         Me.TransparencyKey = System.Drawing.SystemColors.Control
         Me.ResumeLayout(False)

@@ -45,7 +45,7 @@ Public Class frmDI0208
         gobjCommDB = objCommDB
     End Sub
 
-    Private Sub frmMT0311_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmDI0208_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         '   機能      :   フォームロード時の処理
         '   返り値    :   なし
         Dim strMsg As String = ""
@@ -139,7 +139,7 @@ Public Class frmDI0208
         End With
     End Sub
 
-    Private Sub frmMT0311_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Shown
+    Private Sub frmDI0208_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Shown
 
         '   機能      :   フォームが表示された後に開始する処理
         '   返り値    :   なし
