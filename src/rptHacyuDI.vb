@@ -201,7 +201,7 @@ Public Class rptHacyuDI
     ''' DataInitialize runs before any data is read, so the group and summary settings here apply to
     ''' the whole run.
     ''' </summary>
-    Private Sub rptHacyuFish_DataInitialize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.DataInitialize
+    Private Sub rptHacyuDI_DataInitialize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.DataInitialize
         With Me
             ' Names are cut to one line and detail rows keep a fixed height, so every item line is
             ' the same size on the page.
