@@ -80,7 +80,7 @@ Public Class frmDI0208
             gintIni端末 = .Xml初期設定.Xml端末                          'INIファイルデータ()
             gstrIni端末名称 = .Xml初期設定.Xml端末名称                  'INIファイルデータ()
             glngIni担当者 = .Xml初期設定.Xml担当者                      'INIファイルデータ()
-            gintInt複数起動 = .Xml初期設定.Xml複数起動                      'INIファイルデータ()
+            gintIni複数起動 = .Xml初期設定.Xml複数起動                      'INIファイルデータ()
             gstrIniオラクル = .Xml初期設定.Xmlオラクル                  'INIファイルデータ()
             gstrIniCSV_READ_PATH = .Xml初期設定.XmlCSV_READ_PATH                'INIファイルデータ()
             gstrIniCSV_READ_PATHLast = .Xml初期設定.XmlCSV_READ_PATHLast       'INIファイルデータ()

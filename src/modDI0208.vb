@@ -8,7 +8,7 @@ Public Module modDI0208
     Public gHeaderTitle As String                       '   画面定義のタイトル
 
     '   INIファイルデータ
-    Public gintIni会社, gintIni店舗, gintIni端末, gintInt複数起動 As Integer
+    Public gintIni会社, gintIni店舗, gintIni端末, gintIni複数起動 As Integer
     Public gstrIni名称, gstrIni端末名称, gstrIniオラクル As String
     Public glngIni担当者 As Long
     Public gstrIniCSV_READ_PATH, gstrIniCSV_READ_PATHLast, gstrIniCSV_WRITE_PATH, gstrIniCSV_WRITE_PATHLast As String
