@@ -406,7 +406,7 @@ Public Class frmDI0208
                 If GetPrintData(dtbTable) > 0 Then
                     ' Export runs only when the save dialog returned 0; a cancel or a file error
                     ' skips the report entirely.
-                    intStatus = subPDFFile_Out()
+                    intStatus = fncPDFFile_Out()
                     If intStatus = 0 Then
                         Dim rpReportpdf As New rptHacyuDI
 
@@ -415,7 +415,7 @@ Public Class frmDI0208
                         rpReportpdf.Run()
 
                         ' The target path is the name chosen in the shared save dialog inside
-                        ' subPDFFile_Out.
+                        ' fncPDFFile_Out.
                         PdfExport1.Export(rpReportpdf.Document, gobjCommDB.mstrCSV_Write_File_Name)
 
                         gobjCommDB.psbログ出力(gstrPGMID & "," & Replace(Replace(gHeaderTitle, "　", ""), " ", "") & "ＰＤＦ ,文書管理連番 :" & Format(gobjCommDB.mintPrintSEQ_999, "00000000") & ",担当者 : " & Format(glngIni担当者, "####0"))
@@ -726,7 +726,7 @@ Public Class frmDI0208
     '
     ' 返り値    :   INTEGER
     '
-    Private Function subPDFFile_Out() As Integer
+    Private Function fncPDFFile_Out() As Integer
 
         Dim strFile As String
         Dim intFile As Integer
