@@ -49,7 +49,6 @@ Public Class frmDI0208
         '   機能      :   フォームロード時の処理
         '   返り値    :   なし
         Dim strMsg As String = ""
-        Dim intC As Integer = 0
         Dim strPathINI As String
         ' The path of the screen definition file, passed to frmTemplate.
         strPathINI = Application.StartupPath & "\INI\MT0208_発注伝票.xml"
@@ -154,7 +153,6 @@ Public Class frmDI0208
 
 
     Private Sub subＣＳＶ書出処理(ByRef dtbTable As DataTable)
-        Dim strFile As String
         Dim intFile As Integer
 
         With gobjCommDB
@@ -176,7 +174,6 @@ Public Class frmDI0208
         gobjCommDB.mstrCSV_Write_Filter_Chk = ".CSV"                        ' CSV 書込みダイアログフィルター
         gobjCommDB.pfcCSV_Write_Main()                                      ' CSV ファイルへの書込み
 
-        strFile = gobjCommDB.mstrCSV_Write_File_Name
         intFile = gobjCommDB.mintCSV_Write_Status
 
         Select Case intFile
@@ -728,7 +725,6 @@ Public Class frmDI0208
     '
     Private Function fncPDFFile_Out() As Integer
 
-        Dim strFile As String
         Dim intFile As Integer
 
         '       PDFファイル出力処理
@@ -741,7 +737,6 @@ Public Class frmDI0208
         gobjCommDB.mstrCSV_Write_Filter_Chk = ".PDF"                        ' PDF 書込みダイアログフィルター
         gobjCommDB.pfcCSV_Write_Main()                                      ' PDF ファイル名の取得
 
-        strFile = gobjCommDB.mstrCSV_Write_File_Name
         intFile = gobjCommDB.mintCSV_Write_Status
 
         Select Case intFile
