@@ -105,7 +105,7 @@ Public Class DI0208Tests
     End Function
 
     <Fact>
-    Public Sub J1_J4_単独起動でプリント範囲画面が開きF1で両方閉じる()
+    Public Sub 単独起動でプリント範囲画面が開きF1で両方閉じる()
         Dim strText As String = "", intShown As Integer, blnF12 As Boolean = True, blnF5 As Boolean
         subRun(Function() New frmDI0208,
                Sub()
@@ -125,7 +125,7 @@ Public Class DI0208Tests
     End Sub
 
     <Fact>
-    Public Sub J2_設定かデータベースが無ければ共通開始は失敗する()
+    Public Sub 設定かデータベースが無ければ共通開始は失敗する()
         Dim objCommDB As New clsCommDB.mclsCommDB With {.mstrPATH = Application.StartupPath, .mstrPGMID = "NONE"}
         Assert.False(objCommDB.pfc共通開始())
         File.Delete(Path.Combine(mstrWork, "DI0208.db"))
@@ -134,7 +134,7 @@ Public Class DI0208Tests
     End Sub
 
     <Fact>
-    Public Sub J3_呼び出し元の接続をそのまま使う()
+    Public Sub 呼び出し元の接続をそのまま使う()
         Dim objCommDB As New clsCommDB.mclsCommDB With {.mstrPATH = Application.StartupPath, .mstrPGMID = gstrPGMID}
         Assert.True(objCommDB.pfc共通開始())
         For Each fncForm As Func(Of frmDI0208) In {Function() New frmDI0208(objCommDB), Function() New frmDI0208(objCommDB, "")}
@@ -149,7 +149,7 @@ Public Class DI0208Tests
     End Function
 
     <Fact>
-    Public Sub J5_画面表示は店舗内の仕入先ごとにページを分けて集計する()
+    Public Sub 画面表示は店舗内の仕入先ごとにページを分けて集計する()
         subRun(Function() New frmDI0208, Sub() fncPress(5))
         Dim lstPages = mdocView.Pages
         Assert.Equal({"山田食品", "佐藤商事", "鈴木物産", "鈴木物産", "山田食品", "佐藤商事"}, lstPages.Select(Function(p) fncTexts(p, "txtSIIRE_NM").Single))
@@ -170,7 +170,7 @@ Public Class DI0208Tests
     End Sub
 
     <Fact>
-    Public Sub J6_画面印刷は画面定義のプリンターへ出しログを書く()
+    Public Sub 画面印刷は画面定義のプリンターへ出しログを書く()
         Dim strPDF As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
         Directory.CreateDirectory(strPDF)
         Dim intBefore As Integer = Directory.GetFiles(strPDF).Length
@@ -217,7 +217,7 @@ Public Class DI0208Tests
     End Function
 
     <Fact>
-    Public Sub J7_ＰＤＦ書き出しは選んだファイルへ全ページを書く()
+    Public Sub ＰＤＦ書き出しは選んだファイルへ全ページを書く()
         Dim strFile As String = Path.Combine(mstrWork, "発注伝票_DI0208.PDF"), strPDF As String = ""
         Dim lstMsg = fncDialogResults(7, strFile, Sub() strPDF = File.ReadAllText(strFile, Encoding.ASCII))
         Assert.Equal({"ＰＤＦ書出し中です。", "キャンセルしました。", "同名のＰＤＦファイルが削除できません。", "ファイルエラーです。"}, lstMsg)
@@ -227,7 +227,7 @@ Public Class DI0208Tests
     End Sub
 
     <Fact>
-    Public Sub J8_ＣＳＶ書出しは見出しと抽出行を書く()
+    Public Sub ＣＳＶ書出しは見出しと抽出行を書く()
         Dim strFile As String = Path.Combine(mstrWork, "発注伝票_DI0208.csv"), strLines() As String = Nothing, strLast As String = ""
         Dim lstMsg = fncDialogResults(8, strFile, Sub()
                                                       strLines = fncCSV()
@@ -246,7 +246,7 @@ Public Class DI0208Tests
     End Sub
 
     <Fact>
-    Public Sub J9_該当なしと抽出失敗は該当データなしを出す()
+    Public Sub 該当なしと抽出失敗は該当データなしを出す()
         Dim strNone As String = "", strFail As String = ""
         subRun(Function() New frmDI0208,
                Sub()
@@ -275,7 +275,7 @@ Public Class DI0208Tests
     End Function
 
     <Fact>
-    Public Sub J10_範囲の指定と商品マスタの結合()
+    Public Sub 範囲の指定と商品マスタの結合()
         Dim lstCount As New List(Of Integer), str駅前緑茶 As New List(Of String)
         subRun(Function() New frmDI0208,
                Sub()
