@@ -37,9 +37,9 @@ Namespace DataDynamics.ActiveReports
     ' X, Y, W, H in inches (a Line runs from X,Y to X+W,Y+H); Align 0 left, 1 center, 2 right.
     Public Class ARControl
         Public Name, Text As String, X, Y, W, H As Single, Size As Single = 9, Bold As Boolean, Align As Integer, Visible As Boolean = True
-        Friend Function At(dx!, dy!) As ARControl
+        Friend Function At(offsetX As Single, offsetY As Single) As ARControl
             At = MemberwiseClone()
-            At.X += dx : At.Y += dy
+            At.X += offsetX : At.Y += offsetY
         End Function
     End Class
     Public Class Label : Inherits ARControl : End Class
@@ -48,14 +48,14 @@ Namespace DataDynamics.ActiveReports
     Public Class TextBox : Inherits ARControl
         Public DataField, SummaryGroup, OutputFormat As String, MultiLine As Boolean = True, SummaryType As SummaryType, SummaryRunning As SummaryRunning
         Friend Acc As Decimal
-        Private v As Object
+        Private storedValue As Object
         Public Property Value As Object
             Get
-                Return v
+                Return storedValue
             End Get
-            Set(x As Object)
-                v = x
-                Text = If(x Is Nothing OrElse IsDBNull(x), "", If(OutputFormat > "" AndAlso IsNumeric(x), Format(x, OutputFormat), CStr(x)))
+            Set(newValue As Object)
+                storedValue = newValue
+                Text = If(newValue Is Nothing OrElse IsDBNull(newValue), "", If(OutputFormat > "" AndAlso IsNumeric(newValue), Format(newValue, OutputFormat), CStr(newValue)))
             End Set
         End Property
     End Class
@@ -66,10 +66,10 @@ Namespace DataDynamics.ActiveReports
         Public Event Format As EventHandler
         Public Event BeforePrint As EventHandler
         Public Event AfterPrint As EventHandler
-        Friend Sub Fire(k%)
-            If k = 0 Then RaiseEvent Format(Me, EventArgs.Empty)
-            If k = 1 Then RaiseEvent BeforePrint(Me, EventArgs.Empty)
-            If k = 2 Then RaiseEvent AfterPrint(Me, EventArgs.Empty)
+        Friend Sub Fire(stage As Integer)
+            If stage = 0 Then RaiseEvent Format(Me, EventArgs.Empty)
+            If stage = 1 Then RaiseEvent BeforePrint(Me, EventArgs.Empty)
+            If stage = 2 Then RaiseEvent AfterPrint(Me, EventArgs.Empty)
         End Sub
     End Class
     Public Class ReportHeader : Inherits Section : End Class
@@ -86,144 +86,144 @@ Namespace DataDynamics.ActiveReports
         Public DataSource As Object
         Public ReadOnly Document As New Document.Document
         Public Event DataInitialize As EventHandler
-        Const M = 0.4F
-        Private ReadOnly S As New List(Of Section)
-        Private G As List(Of GroupHeader), F As List(Of GroupFooter), sm As List(Of TextBox), tot() As List(Of Integer)
-        Private inst(), pc(), pg, tp As Integer, y, lim As Single, D, empty, nx As Boolean, last As DataRow
+        Const pageMargin = 0.4F
+        Private ReadOnly sectionList As New List(Of Section)
+        Private groupHeaders As List(Of GroupHeader), groupFooters As List(Of GroupFooter), summaryBoxes As List(Of TextBox), groupPageTotals() As List(Of Integer)
+        Private groupInstance(), groupPageCounts(), pageNumber, totalPages As Integer, cursorY, bottomLimit As Single, drawing, pageEmpty, breakBefore As Boolean, lastRow As DataRow
 
         Public ReadOnly Property Sections(name As String) As Section
             Get
-                Return S.Find(Function(x) x.Name = name)
+                Return sectionList.Find(Function(section) section.Name = name)
             End Get
         End Property
 
         ' Layout lines: "Type Name numbers.. Field=Value.. [Text=rest of line]"; a Section type starts a
         ' section (number: Height), a control type adds to it (numbers: X Y W H). "#" starts a comment.
-        Public Sub LoadLayout(t As Type, resourceName As String)
-            For Each l In New IO.StreamReader(t.Assembly.GetManifestResourceStream(resourceName)).ReadToEnd().Split(ChrW(10))
-                Dim i = l.IndexOf(" Text="), n = 0, tx As String = Nothing
-                If i > 0 Then tx = l.Substring(i + 6).TrimEnd() : l = l.Remove(i)
-                Dim a = l.Split({" "c, ChrW(13)}, StringSplitOptions.RemoveEmptyEntries)
-                If a.Length < 2 OrElse a(0).StartsWith("#") Then Continue For
-                Dim o = Activator.CreateInstance(GetType(Section).Assembly.GetType("DataDynamics.ActiveReports." & a(0)))
-                o.Name = a(1)
-                If TypeOf o Is Section Then S.Add(o) Else S(S.Count - 1).Controls.Add(o) : o.Text = tx
-                For Each k In a.Skip(2)
-                    Dim p = k.Split("="c)
-                    If p.Length = 1 Then p = {If(TypeOf o Is Section, "Height", "XYWH"(n).ToString), k} : n += 1
-                    Dim f = o.GetType().GetField(p(0))
-                    f.SetValue(o, If(f.FieldType.IsEnum, [Enum].Parse(f.FieldType, p(1)), Convert.ChangeType(p(1), f.FieldType, Globalization.CultureInfo.InvariantCulture)))
+        Public Sub LoadLayout(reportType As Type, resourceName As String)
+            For Each layoutLine In New IO.StreamReader(reportType.Assembly.GetManifestResourceStream(resourceName)).ReadToEnd().Split(ChrW(10))
+                Dim textStart = layoutLine.IndexOf(" Text="), numberCount = 0, controlText As String = Nothing
+                If textStart > 0 Then controlText = layoutLine.Substring(textStart + 6).TrimEnd() : layoutLine = layoutLine.Remove(textStart)
+                Dim words = layoutLine.Split({" "c, ChrW(13)}, StringSplitOptions.RemoveEmptyEntries)
+                If words.Length < 2 OrElse words(0).StartsWith("#") Then Continue For
+                Dim item = Activator.CreateInstance(GetType(Section).Assembly.GetType("DataDynamics.ActiveReports." & words(0)))
+                item.Name = words(1)
+                If TypeOf item Is Section Then sectionList.Add(item) Else sectionList(sectionList.Count - 1).Controls.Add(item) : item.Text = controlText
+                For Each word In words.Skip(2)
+                    Dim setting = word.Split("="c)
+                    If setting.Length = 1 Then setting = {If(TypeOf item Is Section, "Height", "XYWH"(numberCount).ToString), word} : numberCount += 1
+                    Dim field = item.GetType().GetField(setting(0))
+                    field.SetValue(item, If(field.FieldType.IsEnum, [Enum].Parse(field.FieldType, setting(1)), Convert.ChangeType(setting(1), field.FieldType, Globalization.CultureInfo.InvariantCulture)))
                 Next
             Next
         End Sub
 
         Public Sub Run(Optional syncDocument As Boolean = False)
             RaiseEvent DataInitialize(Me, EventArgs.Empty)
-            G = S.OfType(Of GroupHeader).ToList
-            F = S.OfType(Of GroupFooter).Reverse.ToList
-            sm = S.SelectMany(Function(x) x.Controls).OfType(Of TextBox).Where(Function(x) x.SummaryType <> SummaryType.None).ToList
-            lim = Document.H - M - Sec(Of PageFooter).Height
-            ReDim tot(G.Count - 1)
-            For i = 0 To G.Count - 1 : tot(i) = New List(Of Integer) : Next
-            Walk(False)
-            tp = pg
+            groupHeaders = sectionList.OfType(Of GroupHeader).ToList
+            groupFooters = sectionList.OfType(Of GroupFooter).Reverse.ToList
+            summaryBoxes = sectionList.SelectMany(Function(section) section.Controls).OfType(Of TextBox).Where(Function(box) box.SummaryType <> SummaryType.None).ToList
+            bottomLimit = Document.H - pageMargin - FirstSection(Of PageFooter).Height
+            ReDim groupPageTotals(groupHeaders.Count - 1)
+            For groupIndex = 0 To groupHeaders.Count - 1 : groupPageTotals(groupIndex) = New List(Of Integer) : Next
+            RunPass(False)
+            totalPages = pageNumber
             Document.Pages.Clear()
-            Walk(True)
+            RunPass(True)
         End Sub
 
-        Private Function Sec(Of T As Section)() As Section
-            Return S.OfType(Of T).FirstOrDefault
+        Private Function FirstSection(Of T As Section)() As Section
+            Return sectionList.OfType(Of T).FirstOrDefault
         End Function
 
-        ' One pass over the rows; the first (D False) only paginates to learn the page counts.
-        Private Sub Walk(draw As Boolean)
-            D = draw : pg = 0 : last = Nothing
-            ReDim inst(G.Count - 1), pc(G.Count - 1)
-            For i = 0 To G.Count - 1 : inst(i) = -1 : Next
-            NewPg()
-            Prt(Sec(Of ReportHeader), Nothing)
-            For Each r As DataRow In CType(DataSource, DataTable).Rows
-                Dim b = G.Count
-                For i = G.Count - 1 To 0 Step -1
-                    If last Is Nothing OrElse G(i).DataField > "" AndAlso Not Equals(r(G(i).DataField), last(G(i).DataField)) Then b = i
+        ' One pass over the rows; the first (drawing False) only paginates to learn the page counts.
+        Private Sub RunPass(draw As Boolean)
+            drawing = draw : pageNumber = 0 : lastRow = Nothing
+            ReDim groupInstance(groupHeaders.Count - 1), groupPageCounts(groupHeaders.Count - 1)
+            For groupIndex = 0 To groupHeaders.Count - 1 : groupInstance(groupIndex) = -1 : Next
+            StartPage()
+            PrintSection(FirstSection(Of ReportHeader), Nothing)
+            For Each row As DataRow In CType(DataSource, DataTable).Rows
+                Dim firstChanged = groupHeaders.Count
+                For groupIndex = groupHeaders.Count - 1 To 0 Step -1
+                    If lastRow Is Nothing OrElse groupHeaders(groupIndex).DataField > "" AndAlso Not Equals(row(groupHeaders(groupIndex).DataField), lastRow(groupHeaders(groupIndex).DataField)) Then firstChanged = groupIndex
                 Next
-                Close(b)
-                For i = b To G.Count - 1
-                    If (G(i).NewPage And NewPage.Before) <> 0 Then nx = True
-                    Fit(G(i).Height)
-                    inst(i) += 1 : pc(i) = 1
-                    For Each t In sm
-                        If t.SummaryGroup = G(i).Name Then t.Acc = 0
+                CloseGroups(firstChanged)
+                For groupIndex = firstChanged To groupHeaders.Count - 1
+                    If (groupHeaders(groupIndex).NewPage And NewPage.Before) <> 0 Then breakBefore = True
+                    FitOnPage(groupHeaders(groupIndex).Height)
+                    groupInstance(groupIndex) += 1 : groupPageCounts(groupIndex) = 1
+                    For Each summaryBox In summaryBoxes
+                        If summaryBox.SummaryGroup = groupHeaders(groupIndex).Name Then summaryBox.Acc = 0
                     Next
-                    Prt(G(i), r)
+                    PrintSection(groupHeaders(groupIndex), row)
                 Next
-                For Each t In sm.Where(Function(x) x.SummaryType <> SummaryType.PageCount AndAlso x.DataField > "")
-                    t.Acc += CDec(Val(r(t.DataField).ToString))
+                For Each summaryBox In summaryBoxes.Where(Function(box) box.SummaryType <> SummaryType.PageCount AndAlso box.DataField > "")
+                    summaryBox.Acc += CDec(Val(row(summaryBox.DataField).ToString))
                 Next
-                last = r
-                Prt(Sec(Of Detail), r)
+                lastRow = row
+                PrintSection(FirstSection(Of Detail), row)
             Next
-            Close(0)
-            Prt(Sec(Of ReportFooter), last)
-            EndPg()
+            CloseGroups(0)
+            PrintSection(FirstSection(Of ReportFooter), lastRow)
+            EndPage()
         End Sub
 
-        Private Sub Close(b%)
-            For i = G.Count - 1 To b Step -1
-                If pc(i) = 0 Then Continue For
-                Prt(F(i), last)
-                If Not D Then tot(i).Add(pc(i))
-                pc(i) = 0
-                If (G(i).NewPage And NewPage.After) <> 0 Then nx = True
-            Next
-        End Sub
-
-        Private Sub Fit(h!)
-            If h = 0 Then Return
-            If (nx OrElse y + h > lim) AndAlso Not empty Then EndPg() : NewPg()
-            nx = False
-        End Sub
-
-        Private Sub EndPg()
-            y = lim
-            Prt(Sec(Of PageFooter), last, False)
-        End Sub
-
-        Private Sub NewPg()
-            pg += 1 : nx = False : y = M
-            If D Then Document.Pages.Add(New Page)
-            For i = 0 To G.Count - 1
-                If pc(i) > 0 Then pc(i) += 1
-            Next
-            Prt(Sec(Of PageHeader), last, False)
-            empty = True
-            For i = 0 To G.Count - 1
-                If pc(i) > 0 AndAlso G(i).RepeatStyle <> RepeatStyle.None AndAlso G(i).RepeatStyle <> RepeatStyle.OnColumn Then Prt(G(i), last)
+        Private Sub CloseGroups(firstGroup As Integer)
+            For groupIndex = groupHeaders.Count - 1 To firstGroup Step -1
+                If groupPageCounts(groupIndex) = 0 Then Continue For
+                PrintSection(groupFooters(groupIndex), lastRow)
+                If Not drawing Then groupPageTotals(groupIndex).Add(groupPageCounts(groupIndex))
+                groupPageCounts(groupIndex) = 0
+                If (groupHeaders(groupIndex).NewPage And NewPage.After) <> 0 Then breakBefore = True
             Next
         End Sub
 
-        Private Sub Prt(s As Section, r As DataRow, Optional fx As Boolean = True)
-            If s Is Nothing Then Return
-            If fx Then Fit(s.Height)
-            If D Then
-                For Each t In s.Controls.OfType(Of TextBox)
-                    Dim i = G.FindIndex(Function(x) x.Name = t.SummaryGroup)
-                    If t.SummaryType = SummaryType.PageCount Then
-                        t.Value = If(t.SummaryRunning = SummaryRunning.None, If(i < 0, tp, tot(i)(inst(i))), If(i < 0, pg, pc(i)))
-                    ElseIf t.SummaryType <> SummaryType.None Then
-                        t.Value = t.Acc
-                    ElseIf t.DataField > "" AndAlso r IsNot Nothing AndAlso r.Table.Columns.Contains(t.DataField) Then
-                        t.Value = r(t.DataField)
+        Private Sub FitOnPage(height As Single)
+            If height = 0 Then Return
+            If (breakBefore OrElse cursorY + height > bottomLimit) AndAlso Not pageEmpty Then EndPage() : StartPage()
+            breakBefore = False
+        End Sub
+
+        Private Sub EndPage()
+            cursorY = bottomLimit
+            PrintSection(FirstSection(Of PageFooter), lastRow, False)
+        End Sub
+
+        Private Sub StartPage()
+            pageNumber += 1 : breakBefore = False : cursorY = pageMargin
+            If drawing Then Document.Pages.Add(New Page)
+            For groupIndex = 0 To groupHeaders.Count - 1
+                If groupPageCounts(groupIndex) > 0 Then groupPageCounts(groupIndex) += 1
+            Next
+            PrintSection(FirstSection(Of PageHeader), lastRow, False)
+            pageEmpty = True
+            For groupIndex = 0 To groupHeaders.Count - 1
+                If groupPageCounts(groupIndex) > 0 AndAlso groupHeaders(groupIndex).RepeatStyle <> RepeatStyle.None AndAlso groupHeaders(groupIndex).RepeatStyle <> RepeatStyle.OnColumn Then PrintSection(groupHeaders(groupIndex), lastRow)
+            Next
+        End Sub
+
+        Private Sub PrintSection(section As Section, row As DataRow, Optional bodySection As Boolean = True)
+            If section Is Nothing Then Return
+            If bodySection Then FitOnPage(section.Height)
+            If drawing Then
+                For Each box In section.Controls.OfType(Of TextBox)
+                    Dim groupIndex = groupHeaders.FindIndex(Function(header) header.Name = box.SummaryGroup)
+                    If box.SummaryType = SummaryType.PageCount Then
+                        box.Value = If(box.SummaryRunning = SummaryRunning.None, If(groupIndex < 0, totalPages, groupPageTotals(groupIndex)(groupInstance(groupIndex))), If(groupIndex < 0, pageNumber, groupPageCounts(groupIndex)))
+                    ElseIf box.SummaryType <> SummaryType.None Then
+                        box.Value = box.Acc
+                    ElseIf box.DataField > "" AndAlso row IsNot Nothing AndAlso row.Table.Columns.Contains(box.DataField) Then
+                        box.Value = row(box.DataField)
                     End If
                 Next
-                s.Fire(0) : s.Fire(1)
-                For Each c In s.Controls
-                    If c.Visible AndAlso (c.Text > "" OrElse TypeOf c Is Line OrElse TypeOf c Is Shape) Then Document.Pages(pg - 1).Items.Add(c.At(M, y))
+                section.Fire(0) : section.Fire(1)
+                For Each control In section.Controls
+                    If control.Visible AndAlso (control.Text > "" OrElse TypeOf control Is Line OrElse TypeOf control Is Shape) Then Document.Pages(pageNumber - 1).Items.Add(control.At(pageMargin, cursorY))
                 Next
             End If
-            y += s.Height
-            If fx AndAlso s.Height > 0 Then empty = False
-            If D Then s.Fire(2)
+            cursorY += section.Height
+            If bodySection AndAlso section.Height > 0 Then pageEmpty = False
+            If drawing Then section.Fire(2)
         End Sub
     End Class
 End Namespace
