@@ -14,39 +14,39 @@ Namespace DataDynamics.ActiveReports.Document
         Public Printer As New PrinterSettings
 
         Public Sub Print(showPrintDialog As Boolean, showStatusDialog As Boolean, usePrintingThread As Boolean)
-            Dim i = 0
-            Using d As New PrintDocument With {.PrinterSettings = Printer}
-                If Not showStatusDialog Then d.PrintController = New StandardPrintController
-                For Each z As PaperSize In Printer.PaperSizes
-                    If z.Kind = PaperKind.A4 Then d.DefaultPageSettings.PaperSize = z
+            Dim pageIndex = 0
+            Using printDocument As New PrintDocument With {.PrinterSettings = Printer}
+                If Not showStatusDialog Then printDocument.PrintController = New StandardPrintController
+                For Each paper As PaperSize In Printer.PaperSizes
+                    If paper.Kind = PaperKind.A4 Then printDocument.DefaultPageSettings.PaperSize = paper
                 Next
                 If showPrintDialog Then
-                    Using f As New PrintDialog With {.Document = d}
-                        If f.ShowDialog() <> DialogResult.OK Then Return
+                    Using dialog As New PrintDialog With {.Document = printDocument}
+                        If dialog.ShowDialog() <> DialogResult.OK Then Return
                     End Using
                 End If
-                AddHandler d.PrintPage, Sub(s, e)
-                                            e.Graphics.PageUnit = GraphicsUnit.Point
-                                            Draw(e.Graphics, Pages(i), -e.PageSettings.HardMarginX * 0.72F, -e.PageSettings.HardMarginY * 0.72F, 72)
-                                            i += 1
-                                            e.HasMorePages = i < Pages.Count
-                                        End Sub
-                If Pages.Count > 0 Then d.Print()
+                AddHandler printDocument.PrintPage, Sub(sender, args)
+                                                        args.Graphics.PageUnit = GraphicsUnit.Point
+                                                        Draw(args.Graphics, Pages(pageIndex), -args.PageSettings.HardMarginX * 0.72F, -args.PageSettings.HardMarginY * 0.72F, 72)
+                                                        pageIndex += 1
+                                                        args.HasMorePages = pageIndex < Pages.Count
+                                                    End Sub
+                If Pages.Count > 0 Then printDocument.Print()
             End Using
         End Sub
 
-        ' GDI+ renderer: k world units per inch, page corner at ox,oy.
-        Public Shared Sub Draw(g As Graphics, p As Page, ox!, oy!, k!)
-            For Each c In p.Items
-                Dim r As New RectangleF(ox + c.X * k, oy + c.Y * k, c.W * k, c.H * k)
-                If TypeOf c Is Line Then
-                    g.DrawLine(Pens.Black, r.X, r.Y, r.Right, r.Bottom)
-                ElseIf TypeOf c Is Shape Then
-                    g.DrawRectangle(Pens.Black, r.X, r.Y, r.Width, r.Height)
+        ' GDI+ renderer: unitsPerInch world units per inch, page corner at originX,originY.
+        Public Shared Sub Draw(canvas As Graphics, page As Page, originX!, originY!, unitsPerInch!)
+            For Each item In page.Items
+                Dim bounds As New RectangleF(originX + item.X * unitsPerInch, originY + item.Y * unitsPerInch, item.W * unitsPerInch, item.H * unitsPerInch)
+                If TypeOf item Is Line Then
+                    canvas.DrawLine(Pens.Black, bounds.X, bounds.Y, bounds.Right, bounds.Bottom)
+                ElseIf TypeOf item Is Shape Then
+                    canvas.DrawRectangle(Pens.Black, bounds.X, bounds.Y, bounds.Width, bounds.Height)
                 Else
-                    Using f As New Font("IPAGothic", c.Size * k / 72, If(c.Bold, FontStyle.Bold, FontStyle.Regular), GraphicsUnit.World), sf As New StringFormat(StringFormatFlags.NoWrap)
-                        sf.Alignment = c.Align : sf.LineAlignment = StringAlignment.Center
-                        g.DrawString(c.Text, f, Brushes.Black, r, sf)
+                    Using textFont As New Font("IPAGothic", item.Size * unitsPerInch / 72, If(item.Bold, FontStyle.Bold, FontStyle.Regular), GraphicsUnit.World), textFormat As New StringFormat(StringFormatFlags.NoWrap)
+                        textFormat.Alignment = item.Align : textFormat.LineAlignment = StringAlignment.Center
+                        canvas.DrawString(item.Text, textFont, Brushes.Black, bounds, textFormat)
                     End Using
                 End If
             Next
@@ -56,16 +56,16 @@ End Namespace
 
 Namespace DataDynamics.ActiveReports.Viewer
     Public Class Viewer : Inherits ScrollableControl
-        Private d As Document.Document
+        Private shownDocument As Document.Document
         Public Sub New()
             AutoScroll = True : DoubleBuffered = True : ResizeRedraw = True : BackColor = Color.Gray
         End Sub
         Public Property Document As Document.Document
             Get
-                Return d
+                Return shownDocument
             End Get
-            Set(v As Document.Document)
-                d = v : Invalidate()
+            Set(value As Document.Document)
+                shownDocument = value : Invalidate()
             End Set
         End Property
         Protected Overrides Sub OnMouseEnter(e As EventArgs)
@@ -73,14 +73,14 @@ Namespace DataDynamics.ActiveReports.Viewer
         End Sub
         Protected Overrides Sub OnPaint(e As PaintEventArgs)
             MyBase.OnPaint(e)
-            If d Is Nothing Then Return
-            Dim k = 96, w = CInt(d.W * k), h = CInt(d.H * k), z = New Size(w + 20, d.Pages.Count * (h + 10) + 10)
-            If AutoScrollMinSize <> z Then AutoScrollMinSize = z
-            For i = 0 To d.Pages.Count - 1
-                Dim r As New Rectangle(10 + AutoScrollPosition.X, 10 + i * (h + 10) + AutoScrollPosition.Y, w, h)
-                If Not r.IntersectsWith(e.ClipRectangle) Then Continue For
-                e.Graphics.FillRectangle(Brushes.White, r)
-                Global.DataDynamics.ActiveReports.Document.Document.Draw(e.Graphics, d.Pages(i), r.X, r.Y, k)
+            If shownDocument Is Nothing Then Return
+            Dim pixelsPerInch = 96, pageWidth = CInt(shownDocument.W * pixelsPerInch), pageHeight = CInt(shownDocument.H * pixelsPerInch), scrollSize = New Size(pageWidth + 20, shownDocument.Pages.Count * (pageHeight + 10) + 10)
+            If AutoScrollMinSize <> scrollSize Then AutoScrollMinSize = scrollSize
+            For pageIndex = 0 To shownDocument.Pages.Count - 1
+                Dim pageBounds As New Rectangle(10 + AutoScrollPosition.X, 10 + pageIndex * (pageHeight + 10) + AutoScrollPosition.Y, pageWidth, pageHeight)
+                If Not pageBounds.IntersectsWith(e.ClipRectangle) Then Continue For
+                e.Graphics.FillRectangle(Brushes.White, pageBounds)
+                Global.DataDynamics.ActiveReports.Document.Document.Draw(e.Graphics, shownDocument.Pages(pageIndex), pageBounds.X, pageBounds.Y, pixelsPerInch)
             Next
         End Sub
     End Class

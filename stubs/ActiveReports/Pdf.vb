@@ -21,23 +21,23 @@ Namespace DataDynamics.ActiveReports.Export.Pdf
         Public ReadOnly Security As New PdfSecurity
 
         Public Sub Export(document As Document.Document, filePath As String)
-            If GlobalFontSettings.FontResolver Is Nothing Then GlobalFontSettings.FontResolver = New Ipa
-            Dim pen As New XPen(XColors.Black, 0.5), al = {XStringFormats.CenterLeft, XStringFormats.Center, XStringFormats.CenterRight}
+            If GlobalFontSettings.FontResolver Is Nothing Then GlobalFontSettings.FontResolver = New IpaFontResolver
+            Dim linePen As New XPen(XColors.Black, 0.5), alignments = {XStringFormats.CenterLeft, XStringFormats.Center, XStringFormats.CenterRight}
             Using pdf As New PdfSharp.Pdf.PdfDocument
-                For Each p In document.Pages
-                    Dim pp = pdf.AddPage()
-                    pp.Width = XUnit.FromInch(document.W) : pp.Height = XUnit.FromInch(document.H)
-                    Using g = XGraphics.FromPdfPage(pp)
-                        For Each c In p.Items
-                            Dim r As New XRect(c.X * 72, c.Y * 72, c.W * 72, c.H * 72)
-                            If TypeOf c Is Line Then
-                                g.DrawLine(pen, r.Left, r.Top, r.Right, r.Bottom)
-                            ElseIf TypeOf c Is Shape Then
-                                g.DrawRectangle(pen, r)
+                For Each page In document.Pages
+                    Dim pdfPage = pdf.AddPage()
+                    pdfPage.Width = XUnit.FromInch(document.W) : pdfPage.Height = XUnit.FromInch(document.H)
+                    Using canvas = XGraphics.FromPdfPage(pdfPage)
+                        For Each item In page.Items
+                            Dim bounds As New XRect(item.X * 72, item.Y * 72, item.W * 72, item.H * 72)
+                            If TypeOf item Is Line Then
+                                canvas.DrawLine(linePen, bounds.Left, bounds.Top, bounds.Right, bounds.Bottom)
+                            ElseIf TypeOf item Is Shape Then
+                                canvas.DrawRectangle(linePen, bounds)
                             Else
-                                g.Save() : g.IntersectClip(r)
-                                g.DrawString(c.Text, New XFont("IPAGothic", c.Size, If(c.Bold, XFontStyleEx.Bold, XFontStyleEx.Regular)), XBrushes.Black, r, al(c.Align))
-                                g.Restore()
+                                canvas.Save() : canvas.IntersectClip(bounds)
+                                canvas.DrawString(item.Text, New XFont("IPAGothic", item.Size, If(item.Bold, XFontStyleEx.Bold, XFontStyleEx.Regular)), XBrushes.Black, bounds, alignments(item.Align))
+                                canvas.Restore()
                             End If
                         Next
                     End Using
@@ -47,7 +47,7 @@ Namespace DataDynamics.ActiveReports.Export.Pdf
         End Sub
     End Class
 
-    Friend Class Ipa : Implements IFontResolver
+    Friend Class IpaFontResolver : Implements IFontResolver
         Public Function ResolveTypeface(familyName$, bold As Boolean, italic As Boolean) As FontResolverInfo Implements IFontResolver.ResolveTypeface
             Return New FontResolverInfo("ipag", bold, italic)
         End Function

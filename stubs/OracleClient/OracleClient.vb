@@ -1,49 +1,49 @@
 ' Oracle クライアントとサーバーの代役: SQLite ファイル (Data Source=) へ Mono.Data.Sqlite で渡す
 Namespace System.Data.OracleClient
     Public Class OracleConnection
-        Friend C As SqliteConnection
+        Friend Sqlite As SqliteConnection
         Public ConnectionString As String
         Shared Sub New()
             SqliteFunction.RegisterFunction(GetType(NVL))
             SqliteFunction.RegisterFunction(GetType(DECODE))
         End Sub
-        Public Sub New(s As String)
-            ConnectionString = s
+        Public Sub New(connectionString As String)
+            Me.ConnectionString = connectionString
         End Sub
         Public Sub Open()
-            C = New SqliteConnection(ConnectionString & ";FailIfMissing=True") : C.Open()
+            Sqlite = New SqliteConnection(ConnectionString & ";FailIfMissing=True") : Sqlite.Open()
         End Sub
         Public Sub Close()
-            If C IsNot Nothing Then C.Close()
+            If Sqlite IsNot Nothing Then Sqlite.Close()
         End Sub
         Public ReadOnly Property State As ConnectionState
             Get
-                Return If(C Is Nothing, ConnectionState.Closed, C.State)
+                Return If(Sqlite Is Nothing, ConnectionState.Closed, Sqlite.State)
             End Get
         End Property
     End Class
 
     <SqliteFunction(Name:="NVL", Arguments:=2)>
     Class NVL : Inherits SqliteFunction
-        Public Overrides Function Invoke(a() As Object) As Object
-            Return If(TypeOf a(0) Is DBNull, a(1), a(0))
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return If(TypeOf args(0) Is DBNull, args(1), args(0))
         End Function
     End Class
 
     <SqliteFunction(Name:="DECODE", Arguments:=-1)>
     Class DECODE : Inherits SqliteFunction
-        Public Overrides Function Invoke(a() As Object) As Object
-            For i = 1 To a.Length - 2 Step 2
-                If Convert.ToString(a(0)) = Convert.ToString(a(i)) Then Return a(i + 1)
+        Public Overrides Function Invoke(args() As Object) As Object
+            For i = 1 To args.Length - 2 Step 2
+                If Convert.ToString(args(0)) = Convert.ToString(args(i)) Then Return args(i + 1)
             Next
-            Return If(a.Length Mod 2 = 0, a(a.Length - 1), DBNull.Value)
+            Return If(args.Length Mod 2 = 0, args(args.Length - 1), DBNull.Value)
         End Function
     End Class
 
     Public Class OracleParameter
         Public ParameterName As String, Value As Object
-        Public Sub New(n As String, v As Object)
-            ParameterName = n : Value = v
+        Public Sub New(name As String, value As Object)
+            ParameterName = name : Me.Value = value
         End Sub
     End Class
 
@@ -52,118 +52,118 @@ Namespace System.Data.OracleClient
         Public Parameters As New List(Of OracleParameter)
         Public Sub New()
         End Sub
-        Public Sub New(s As String, c As OracleConnection)
-            CommandText = s : Connection = c
+        Public Sub New(commandText As String, connection As OracleConnection)
+            Me.CommandText = commandText : Me.Connection = connection
         End Sub
         Public Function ExecuteReader() As OracleDataReader
-            Using q As New SqliteCommand(Ora(CommandText), Connection.C)
-                For Each p In Parameters
-                    q.Parameters.Add(New SqliteParameter(":" & p.ParameterName.TrimStart(":"c), p.Value))
+            Using command As New SqliteCommand(ToSqlite(CommandText), Connection.Sqlite)
+                For Each parameter In Parameters
+                    command.Parameters.Add(New SqliteParameter(":" & parameter.ParameterName.TrimStart(":"c), parameter.Value))
                 Next
-                Using r = q.ExecuteReader()
-                    Return New OracleDataReader(r)
+                Using reader = command.ExecuteReader()
+                    Return New OracleDataReader(reader)
                 End Using
             End Using
         End Function
         ' 旧式外部結合 "X = B.C(+)" を FROM 句の LEFT JOIN B ON X = B.C に書き換える
-        Private Shared Function Ora(s As String) As String
-            Const W = "(?i)\b(WHERE|AND)\s+([\w.:]+\s*=\s*(\w+)\.\w+)\s*\(\+\)"
-            Dim ms = Regex.Matches(s, W).Cast(Of Match)
-            Return Regex.Replace(Regex.Replace(s, W, "$1 1=1"), "(?i)\bFROM\s+(\w+\s+\w+(\s*,\s*\w+\s+\w+)+)",
-                Function(m)
-                    Dim f = "", o = ""
-                    For Each t In m.Groups(1).Value.Split(","c)
-                        Dim c = ms.Where(Function(x) x.Groups(3).Value = t.Trim.Split(" "c).Last).Select(Function(x) x.Groups(2).Value)
-                        If c.Any Then o &= " LEFT JOIN " & t & " ON " & String.Join(" AND ", c) Else f &= "," & t
+        Private Shared Function ToSqlite(sql As String) As String
+            Const OuterJoinPattern = "(?i)\b(WHERE|AND)\s+([\w.:]+\s*=\s*(\w+)\.\w+)\s*\(\+\)"
+            Dim outerJoins = Regex.Matches(sql, OuterJoinPattern).Cast(Of Match)
+            Return Regex.Replace(Regex.Replace(sql, OuterJoinPattern, "$1 1=1"), "(?i)\bFROM\s+(\w+\s+\w+(\s*,\s*\w+\s+\w+)+)",
+                Function(fromClause)
+                    Dim innerTables = "", leftJoins = ""
+                    For Each table In fromClause.Groups(1).Value.Split(","c)
+                        Dim conditions = outerJoins.Where(Function(outerJoin) outerJoin.Groups(3).Value = table.Trim.Split(" "c).Last).Select(Function(outerJoin) outerJoin.Groups(2).Value)
+                        If conditions.Any Then leftJoins &= " LEFT JOIN " & table & " ON " & String.Join(" AND ", conditions) Else innerTables &= "," & table
                     Next
-                    Return "FROM " & f.Substring(1) & o
+                    Return "FROM " & innerTables.Substring(1) & leftJoins
                 End Function)
         End Function
     End Class
 
     ' 全行を読み込み、列の型を揃える (数値だけの列は Decimal、他は String)
     Public Class OracleDataReader : Inherits DbDataReader
-        Private N As New List(Of String), T As New List(Of Type), D As New List(Of Object()), P As Integer = -1, X As Boolean
-        Friend Sub New(r As SqliteDataReader)
-            For i = 0 To r.FieldCount - 1 : N.Add(r.GetName(i)) : Next
-            While r.Read
-                Dim v(N.Count - 1) As Object : r.GetValues(v) : D.Add(v)
+        Private names As New List(Of String), types As New List(Of Type), rows As New List(Of Object()), position As Integer = -1, closed As Boolean
+        Friend Sub New(reader As SqliteDataReader)
+            For column = 0 To reader.FieldCount - 1 : names.Add(reader.GetName(column)) : Next
+            While reader.Read
+                Dim row(names.Count - 1) As Object : reader.GetValues(row) : rows.Add(row)
             End While
-            For i = 0 To N.Count - 1
-                Dim k = 0, s = 0
-                For Each v In D
-                    If TypeOf v(i) Is Long OrElse TypeOf v(i) Is Double Then k += 1 Else If Not TypeOf v(i) Is DBNull Then s += 1
+            For column = 0 To names.Count - 1
+                Dim numericCount = 0, otherCount = 0
+                For Each row In rows
+                    If TypeOf row(column) Is Long OrElse TypeOf row(column) Is Double Then numericCount += 1 Else If Not TypeOf row(column) Is DBNull Then otherCount += 1
                 Next
-                T.Add(If(k > 0 And s = 0, GetType(Decimal), GetType(String)))
-                For Each v In D
-                    If Not TypeOf v(i) Is DBNull Then v(i) = Convert.ChangeType(v(i), T(i))
+                types.Add(If(numericCount > 0 And otherCount = 0, GetType(Decimal), GetType(String)))
+                For Each row In rows
+                    If Not TypeOf row(column) Is DBNull Then row(column) = Convert.ChangeType(row(column), types(column))
                 Next
             Next
         End Sub
         Public Overrides Function Read() As Boolean
-            P += 1 : Return P < D.Count
+            position += 1 : Return position < rows.Count
         End Function
-        Public Overrides Function GetValue(i%) As Object
-            Return D(P)(i)
+        Public Overrides Function GetValue(ordinal As Integer) As Object
+            Return rows(position)(ordinal)
         End Function
-        Public Overrides Function GetOrdinal(s As String) As Integer
-            Return N.FindIndex(Function(x) String.Equals(x, s, StringComparison.OrdinalIgnoreCase))
+        Public Overrides Function GetOrdinal(name As String) As Integer
+            Return names.FindIndex(Function(columnName) String.Equals(columnName, name, StringComparison.OrdinalIgnoreCase))
         End Function
-        Public Overrides Function GetValues(v() As Object) As Integer
-            Dim c = Math.Min(v.Length, N.Count) : Array.Copy(D(P), v, c) : Return c
+        Public Overrides Function GetValues(values() As Object) As Integer
+            Dim count = Math.Min(values.Length, names.Count) : Array.Copy(rows(position), values, count) : Return count
         End Function
-        Public Overrides Function GetName(i%) As String
-            Return N(i)
+        Public Overrides Function GetName(ordinal As Integer) As String
+            Return names(ordinal)
         End Function
-        Public Overrides Function GetFieldType(i%) As Type
-            Return T(i)
+        Public Overrides Function GetFieldType(ordinal As Integer) As Type
+            Return types(ordinal)
         End Function
-        Public Overrides Function GetDataTypeName(i%) As String
-            Return T(i).Name
+        Public Overrides Function GetDataTypeName(ordinal As Integer) As String
+            Return types(ordinal).Name
         End Function
-        Public Overrides Function IsDBNull(i%) As Boolean
-            Return TypeOf D(P)(i) Is DBNull
+        Public Overrides Function IsDBNull(ordinal As Integer) As Boolean
+            Return TypeOf rows(position)(ordinal) Is DBNull
         End Function
-        Public Overrides Function GetBoolean(i%) As Boolean
-            Return D(P)(i)
+        Public Overrides Function GetBoolean(ordinal As Integer) As Boolean
+            Return rows(position)(ordinal)
         End Function
-        Public Overrides Function GetByte(i%) As Byte
-            Return D(P)(i)
+        Public Overrides Function GetByte(ordinal As Integer) As Byte
+            Return rows(position)(ordinal)
         End Function
-        Public Overrides Function GetChar(i%) As Char
-            Return D(P)(i)
+        Public Overrides Function GetChar(ordinal As Integer) As Char
+            Return rows(position)(ordinal)
         End Function
-        Public Overrides Function GetDateTime(i%) As Date
-            Return D(P)(i)
+        Public Overrides Function GetDateTime(ordinal As Integer) As Date
+            Return rows(position)(ordinal)
         End Function
-        Public Overrides Function GetDecimal(i%) As Decimal
-            Return D(P)(i)
+        Public Overrides Function GetDecimal(ordinal As Integer) As Decimal
+            Return rows(position)(ordinal)
         End Function
-        Public Overrides Function GetDouble(i%) As Double
-            Return D(P)(i)
+        Public Overrides Function GetDouble(ordinal As Integer) As Double
+            Return rows(position)(ordinal)
         End Function
-        Public Overrides Function GetFloat(i%) As Single
-            Return D(P)(i)
+        Public Overrides Function GetFloat(ordinal As Integer) As Single
+            Return rows(position)(ordinal)
         End Function
-        Public Overrides Function GetGuid(i%) As Guid
-            Return D(P)(i)
+        Public Overrides Function GetGuid(ordinal As Integer) As Guid
+            Return rows(position)(ordinal)
         End Function
-        Public Overrides Function GetInt16(i%) As Short
-            Return D(P)(i)
+        Public Overrides Function GetInt16(ordinal As Integer) As Short
+            Return rows(position)(ordinal)
         End Function
-        Public Overrides Function GetInt32(i%) As Integer
-            Return D(P)(i)
+        Public Overrides Function GetInt32(ordinal As Integer) As Integer
+            Return rows(position)(ordinal)
         End Function
-        Public Overrides Function GetInt64(i%) As Long
-            Return D(P)(i)
+        Public Overrides Function GetInt64(ordinal As Integer) As Long
+            Return rows(position)(ordinal)
         End Function
-        Public Overrides Function GetString(i%) As String
-            Return D(P)(i)
+        Public Overrides Function GetString(ordinal As Integer) As String
+            Return rows(position)(ordinal)
         End Function
-        Public Overrides Function GetBytes(i As Integer, o As Long, b() As Byte, bo As Integer, l As Integer) As Long
+        Public Overrides Function GetBytes(ordinal As Integer, dataOffset As Long, buffer() As Byte, bufferOffset As Integer, length As Integer) As Long
             Throw New NotSupportedException
         End Function
-        Public Overrides Function GetChars(i As Integer, o As Long, b() As Char, bo As Integer, l As Integer) As Long
+        Public Overrides Function GetChars(ordinal As Integer, dataOffset As Long, buffer() As Char, bufferOffset As Integer, length As Integer) As Long
             Throw New NotSupportedException
         End Function
         Public Overrides Function GetEnumerator() As Collections.IEnumerator
@@ -176,31 +176,31 @@ Namespace System.Data.OracleClient
             Return False
         End Function
         Public Overrides Sub Close()
-            X = True
+            closed = True
         End Sub
-        Default Public Overrides ReadOnly Property Item(i%) As Object
+        Default Public Overrides ReadOnly Property Item(ordinal As Integer) As Object
             Get
-                Return D(P)(i)
+                Return rows(position)(ordinal)
             End Get
         End Property
-        Default Public Overrides ReadOnly Property Item(s As String) As Object
+        Default Public Overrides ReadOnly Property Item(name As String) As Object
             Get
-                Return D(P)(GetOrdinal(s))
+                Return rows(position)(GetOrdinal(name))
             End Get
         End Property
         Public Overrides ReadOnly Property IsClosed As Boolean
             Get
-                Return X
+                Return closed
             End Get
         End Property
         Public Overrides ReadOnly Property HasRows As Boolean
             Get
-                Return D.Count > 0
+                Return rows.Count > 0
             End Get
         End Property
         Public Overrides ReadOnly Property FieldCount As Integer
             Get
-                Return N.Count
+                Return names.Count
             End Get
         End Property
         Public Overrides ReadOnly Property RecordsAffected As Integer
